@@ -4,6 +4,14 @@ Public Class Crypto
   Private Const CRYPTO_PASSWORD As String = "CRYPTO_PASSWORD_PLACEHOLDER"
 #End Region
 
+#Region "Constructor"
+  ' Chr and Asc of codes above 127 use the ANSI code page, which this runtime has only
+  ' once the code-page provider is registered.
+  Shared Sub New()
+    System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+  End Sub
+#End Region
+
 #Region "Encrypt text string"
   Public Shared Function EncryptText(ByVal strText As String) As String
     Dim lngTemp As Integer

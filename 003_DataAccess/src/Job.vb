@@ -47,7 +47,7 @@ Public Class Job
                     Select Case CType(notiRow("BenachrichtigungTypId"), Integer)
                         Case Global.Common.Common.NotificationType.File
                             SendToFile(CType(notiRow("NotiParamValue"), String), subject, message)
-                        Case Global.Common.Common.NotificationType.eMail
+                        Case Global.Common.Common.NotificationType.Mail
                             ' Mail senden
                             common.SendMail(recipient, subject, message)
                         ' An unknown type ends the loop. Rows before it have already been
