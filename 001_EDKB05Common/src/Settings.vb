@@ -44,7 +44,7 @@ Public Class Settings
 
   Public Function GetSqlTimeout() As Integer
     Try
-      Return CInt(Convert.ToDouble(_settings.SelectSingleNode("root/config/SqlTimeout").Attributes.Item("seconds").InnerText))
+      Return CInt(Convert.ToDouble(_settings.SelectSingleNode("root/config/SqlTimeout").Attributes("seconds").InnerText))
     Catch ex As Exception
       Throw ex
     End Try
