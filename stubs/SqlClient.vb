@@ -110,9 +110,9 @@ Namespace System.Data.SqlClient
             Return value
         End Function
 
+        ' The value's type comes from the stored procedure's declaration of the parameter.
         Public Function Add(ByVal parameterName As String, ByVal sqlDbType As SqlDbType) As SqlParameter
-            Dim parameter As New SqlParameter(parameterName, Nothing)
-            Return Add(parameter)
+            Return Add(New SqlParameter(parameterName, Nothing))
         End Function
     End Class
 
