@@ -13,22 +13,16 @@ Namespace System.Diagnostics
         Private Shared ReadOnly m_Sources As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         Public Shared Function SourceExists(ByVal source As String) As Boolean
-            SyncLock m_Sources
-                Return m_Sources.Contains(source)
-            End SyncLock
+            Return m_Sources.Contains(source)
         End Function
 
         Public Shared Sub CreateEventSource(ByVal source As String, ByVal logName As String)
-            SyncLock m_Sources
-                m_Sources.Add(source)
-            End SyncLock
+            m_Sources.Add(source)
         End Sub
 
         Public Shared Sub WriteEntry(ByVal source As String, ByVal message As String, ByVal type As EventLogEntryType)
-            SyncLock m_Sources
-                IO.File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "EventLog.txt",
-                    String.Join(vbTab, Date.Now.ToString("s"), type.ToString(), source, message) & Environment.NewLine)
-            End SyncLock
+            IO.File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "EventLog.txt",
+                String.Join(vbTab, Date.Now.ToString("s"), type.ToString(), source, message) & Environment.NewLine)
         End Sub
     End Class
 
