@@ -40,6 +40,7 @@ Public Class Common
             ' working directory.
             swReader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory & "bms_conn.cfg")
             Dim line As String = swReader.ReadLine
+            swReader.Close()
 
             ' Only the first line of the file is used, and its decrypted value becomes the
             ' connection string for all database calls.
@@ -114,6 +115,7 @@ Public Class Common
 
     ' Create Event Log Entry
     Public Sub Log(ByVal source As String, ByVal message As String, ByVal eventLogType As EventLogEntryType, ByVal target As LogTarget)
+        Dim sqlConn As SqlConnection = Nothing
         Try
             Select Case target
                 Case LogTarget.SystemEventLog
@@ -126,7 +128,7 @@ Public Class Common
                     ' used only by the Database target.
                     EventLog.WriteEntry(m_EventLogName, message, eventLogType)
                 Case LogTarget.Database
-                    Dim sqlConn As SqlConnection = New SqlConnection(m_DSN)
+                    sqlConn = New SqlConnection(m_DSN)
                     Dim sqlComm As SqlCommand = New SqlCommand()
 
                     sqlConn.Open()
@@ -145,6 +147,7 @@ Public Class Common
                     sqlConn.Close()
             End Select
         Catch ex As Exception
+            If sqlConn IsNot Nothing AndAlso sqlConn.State = ConnectionState.Open Then sqlConn.Close()
             ' if an exception occurs when writing to the database, always try to log it in the systems eventlog
             If target <> LogTarget.SystemEventLog Then
                 Me.Log(source, message, eventLogType, LogTarget.SystemEventLog)
