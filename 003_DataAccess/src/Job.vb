@@ -21,6 +21,7 @@ Public Class Job
         ' depending on BenachrichtigungTypId.
         Dim notiRow As DataRow
         Dim message As String
+        Dim sentMessages As String = ""
         Dim recipient As String
         Dim subject As String
 
@@ -55,10 +56,11 @@ Public Class Job
                         Case Else
                             Throw New Exception("Der Benachrichtigungs-Typ " & notiRow("BenachrichtigungTypId") & " ist unbekannt")
                     End Select
+                    sentMessages &= message
                 Next
 
-                ' Log that message has been sent
-                common.Log("BMS Service", "Sending Notification (ProgrammId: " & programmId.ToString() & ", JobId: " & jobId.ToString() & ", Message: " & message & ") on " & Date.Now.ToString("G"), EventLogEntryType.Information)
+                ' Log the messages of all rows that have been sent
+                common.Log("BMS Service", "Sending Notification (ProgrammId: " & programmId.ToString() & ", JobId: " & jobId.ToString() & ", Message: " & sentMessages & ") on " & Date.Now.ToString("G"), EventLogEntryType.Information)
 
                 ' Runs once per call after all rows were sent, not once per notification, and
                 ' passes False as the reset argument.
@@ -73,10 +75,11 @@ Public Class Job
     ''' Appends one entry with date, subject, message and a separator line to filePath.
     ''' </summary>
     Public Shared Function SendToFile(ByVal filePath As String, ByVal subject As String, ByVal message As String)
+        Dim logFile As FileStream = Nothing
         Try
             ' FileMode.Append creates the file if it is missing and is only allowed together
             ' with FileAccess.Write.
-            Dim logFile As New FileStream(filePath, FileMode.Append, FileAccess.Write)
+            logFile = New FileStream(filePath, FileMode.Append, FileAccess.Write)
             Dim errFileMgr As New StreamWriter(logFile)
 
             errFileMgr.BaseStream.Seek(0, SeekOrigin.End)
@@ -89,6 +92,8 @@ Public Class Job
             errFileMgr.Close()
 
         Catch ex As Exception
+            ' A failed write leaves the file open, so it is closed here.
+            If logFile IsNot Nothing Then logFile.Close()
             Throw ex
         End Try
     End Function
