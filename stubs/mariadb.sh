@@ -25,6 +25,6 @@ for _ in $(seq 60); do
 done
 {
   echo "CREATE DATABASE bms; CREATE USER 'bms'@'localhost' IDENTIFIED BY 'bms'; GRANT ALL ON bms.* TO 'bms'@'localhost'; USE bms;"
-  cat "$root/003_DataAccess/src/schema.sql" "$root/003_DataAccess/src/sample.sql" "$here/SendMailMessage.sql"
+  cat "$root/DataAccess/schema.sql" "$root/DataAccess/sample.sql" "$here/SendMailMessage.sql"
 } | mariadb --no-defaults --socket="$sock" -uroot
 "$@"
