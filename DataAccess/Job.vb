@@ -64,7 +64,7 @@ Public Class Job
 
                 ' Runs once per call after all rows were sent, not once per notification, and
                 ' passes False as the reset argument.
-                SetNotificationCounter(common.DSN, jobId, CType(jobType, Common.Common.JobType), False)
+                SetNotificationCounter(common.DSN, jobId, jobType, False)
             End If
         Catch ex As Exception
             Throw ex
@@ -201,12 +201,10 @@ Public Class Job
         Dim SqlCon As New SqlConnection(common.DSN)
         Dim SqlCmd As SqlCommand
         Dim da As SqlDataAdapter
-        Dim ds As DataSet
 
         Try
             SqlCmd = New SqlCommand
             da = New SqlDataAdapter
-            ds = New DataSet
 
             ' **********************************************************************
             '  Datenbank-Infos ermitteln
@@ -240,12 +238,10 @@ Public Class Job
         Dim SqlCon As New SqlConnection(common.DSN)
         Dim SqlCmd As SqlCommand
         Dim da As SqlDataAdapter
-        Dim ds As DataSet
 
         Try
             SqlCmd = New SqlCommand
             da = New SqlDataAdapter
-            ds = New DataSet
 
             ' Verbindung zur Datenbank aufbauen
             SqlCon.Open()
@@ -271,12 +267,10 @@ Public Class Job
         Dim SqlCon As New SqlConnection(common.DSN)
         Dim SqlCmd As SqlCommand
         Dim sqlDa As SqlDataAdapter
-        Dim ds As DataSet
 
         Try
             SqlCmd = New SqlCommand
             sqlDa = New SqlDataAdapter
-            ds = New DataSet
 
             ' Verbindung zur Datenbank aufbauen
             SqlCon.Open()
