@@ -42,7 +42,7 @@ Public Class CommonTests
     Public Sub LogToTheDatabaseCreatesAnEventLogEntry()
         Dim message As String = "database log " & Guid.NewGuid().ToString()
         Call New Common.Common().Log("Test", message, EventLogEntryType.Warning)
-        Assert.Equal(1L, Db.Scalar("SELECT COUNT(*) FROM EventLogEntry WHERE TypeId = 2 AND Source = 'Test' AND EventDesc = @p0", message))
+        Assert.Equal(1L, Db.Scalar("SELECT COUNT(*) FROM EventLogEntry WHERE TypeId = @p0 AND Source = 'Test' AND EventDesc = @p1", CInt(EventLogEntryType.Warning), message))
     End Sub
 
     <Fact>

@@ -3,6 +3,7 @@ Imports System.IO
 Imports DataAccess
 Imports Xunit
 Imports JobType = Common.Common.JobType
+Imports NotificationType = Common.Common.NotificationType
 
 Public Class JobTests
     Private ReadOnly Bms As New Common.Common()
@@ -19,8 +20,8 @@ Public Class JobTests
     <Fact>
     Public Sub GetNotificationsReturnsTheProgramsNotificationsWithItsName()
         Dim jobId As Integer
-        Dim programmId As Integer = NewNotification(2, "/tmp/x.txt", jobId)
-        NewNotification(1, Nothing, jobId)
+        Dim programmId As Integer = NewNotification(NotificationType.File, "/tmp/x.txt", jobId)
+        NewNotification(NotificationType.Mail, Nothing, jobId)
         Dim ds As New DataSet()
         Job.GetNotifications(Bms, programmId, ds)
         Assert.Single(ds.Tables(0).Rows)
@@ -33,8 +34,8 @@ Public Class JobTests
     Public Sub SendNotificationWritesFileAndMailLogsAndCounts()
         Dim path As String = System.IO.Path.GetTempFileName()
         Dim jobId As Integer
-        Dim programmId As Integer = NewNotification(2, path, jobId)
-        Db.Scalar("INSERT INTO Benachrichtigung (ProgrammId, BenachrichtigungTypId, Titel, Meldung, eMail) VALUES (@p0, 1, 'Mail ##PROG_NAME##', 'Mail', @p1)", programmId, path)
+        Dim programmId As Integer = NewNotification(NotificationType.File, path, jobId)
+        Db.Scalar("INSERT INTO Benachrichtigung (ProgrammId, BenachrichtigungTypId, Titel, Meldung, eMail) VALUES (@p0, @p1, 'Mail ##PROG_NAME##', 'Mail', @p2)", programmId, CInt(NotificationType.Mail), path)
         Dim name As String = CStr(Db.Scalar("SELECT ProgrammName FROM Programm WHERE ProgrammId = @p0", programmId))
         Dim ds As New DataSet()
         Job.GetNotifications(Bms, programmId, ds)
@@ -138,7 +139,7 @@ Public Class JobTests
     <Fact>
     Public Sub GetStartParameterReadsTheValueOrLeavesTheCallers()
         Dim jobId As Integer = Db.NewJob(Db.NewProgramm("Prog"), JobType.StartJob)
-        Db.Scalar("INSERT INTO StartParameter (JobId, StartParameterTypId, ParameterValue) VALUES (@p0, 4, '/opt/run.sh')", jobId)
+        Db.Scalar("INSERT INTO StartParameter (JobId, StartParameterTypId, ParameterValue) VALUES (@p0, @p1, '/opt/run.sh')", jobId, CInt(Common.Common.StartParameterType.FilePath))
         Dim value As String = "unchanged"
         Job.GetStartParameter(Db.Dsn, jobId, Common.Common.StartParameterType.ServiceName, value)
         Assert.Equal("unchanged", value)
