@@ -35,12 +35,12 @@ Public Class Common
     ' Retrieves the settings for this class from the settings file
     Public Sub New()
         Try
-            Dim swReader As StreamReader
+            Dim srReader As StreamReader
             ' Files are resolved against the application base directory, not the process
             ' working directory.
-            swReader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory & "bms_conn.cfg")
-            Dim line As String = swReader.ReadLine
-            swReader.Close()
+            srReader = File.OpenText(AppDomain.CurrentDomain.BaseDirectory & "bms_conn.cfg")
+            Dim line As String = srReader.ReadLine
+            srReader.Close()
 
             ' Only the first line of the file is used, and its decrypted value becomes the
             ' connection string for all database calls.
